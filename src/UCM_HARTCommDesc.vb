@@ -343,7 +343,7 @@ Public Class CHartCommunicationModule
 
 	End Function
 
-	Public Shared Shadows Function Create(ByVal aEventLog As ICS.Libraries.EventLog.IEventLog) As CZenvitecCommunicationModule
+	Public Shared Overloads Function Create(ByVal aEventLog As ICS.Libraries.EventLog.IEventLog) As CZenvitecCommunicationModule
 
 		Return New CHartCommunicationModule(aEventLog)
 
