@@ -412,27 +412,27 @@ Public Class CHartCommunicationModule
        Public Overrides Function GetMultiCommands(ByVal aTransIdList As ICS.Libraries.ProcessModel.CProcessTransIdList, ByVal aType As CCommand.eType) As CCommandList
 
            Dim commandList As CCommandList = MyBase.GetMultiCommands(aTransIdList, aType)
-           Dim pseudeCommands As CCommandList
+           Dim devStatusCommands As CCommandList
 
            ' A pseudo command alone never reaches the device. If the list has pseudo but no real
            ' commands, the configured default real command is added so a response with the device
            ' status byte arrives.
-           Dim countOfPseudo As Integer = commandList.GetCountOf(CCommand.eClass.Pseudo, aType)
-           If countOfPseudo = 0 Then
+           Dim commandCount As Integer = commandList.GetCountOf(CCommand.eClass.Pseudo, aType)
+           If commandCount = 0 Then
                Return commandList ' there is no device status command in command list
            End If
 
-           countOfPseudo = commandList.GetCountOf(CCommand.eClass.Real, aType)
+           commandCount = commandList.GetCountOf(CCommand.eClass.Real, aType)
 
-           If countOfPseudo > 0 Then ' we have also another real command 
-               Return commandList    ' so the device status command will be eccceuted via block command
+           If commandCount > 0 Then ' we have also another real command 
+               Return commandList    ' so the device status command will be executed via block command
            End If
 
            ' add a single command with device status
-           pseudeCommands = New CCommandList(CCommandList.eType.Single)
-           pseudeCommands.Add(m_DevStatusDefaultCmd)
+           devStatusCommands = New CCommandList(CCommandList.eType.Single)
+           devStatusCommands.Add(m_DevStatusDefaultCmd)
 
-           commandList.Add(CCommand.eClass.Real, pseudeCommands)
+           commandList.Add(CCommand.eClass.Real, devStatusCommands)
 
            Return commandList
 
