@@ -374,10 +374,10 @@ Public Class CHartCommunicationModule
 		End If
 
 		Dim cmdList As CCommandList = Me.CommandList
-		Dim DevStatusCmdNumber As Integer = cmdList.Find(mainTable.GetDeviceStatusCommandId())
+		Dim devStatusCmdIndex As Integer = cmdList.Find(mainTable.GetDeviceStatusCommandId())
 		' The device status entry names a command that must exist in the command list. It
 		' supplies the real response later used in StopCommunicate.
-		If DevStatusCmdNumber = -1 Then
+		If devStatusCmdIndex = -1 Then
 			Return False
 		End If
 
@@ -403,7 +403,7 @@ Public Class CHartCommunicationModule
 		' These two fields are set only after every earlier step succeeded. Until then
 		' IsPseudo is False and GetPseudoCommands returns an empty list.
 		m_DevStatusTransId = CSDCTransId.CreateFromServerKey(devStatusID)
-		m_DevStatusDefaultCmd = cmdList(DevStatusCmdNumber)
+		m_DevStatusDefaultCmd = cmdList(devStatusCmdIndex)
 
 		Return True
 
