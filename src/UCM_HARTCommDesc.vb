@@ -452,20 +452,20 @@ Public Class CHartCommunicationModule
                Return False
            End If
 
-           Dim readCommands As CCommandList = aCommandList.GetCommands(CCommand.eClass.Real)
+           Dim realCommands As CCommandList = aCommandList.GetCommands(CCommand.eClass.Real)
            Dim pseudoCommands As CCommandList = aCommandList.GetCommands(CCommand.eClass.Pseudo)
-           If readCommands Is Nothing OrElse pseudoCommands Is Nothing Then
+           If realCommands Is Nothing OrElse pseudoCommands Is Nothing Then
                Return False
            End If
            ' Exactly one pseudo command is expected. Any other count, or no real command to read
            ' the status from, fails the stop.
-           If (readCommands.Count = 0) OrElse (pseudoCommands.Count <> 1) Then
+           If (realCommands.Count = 0) OrElse (pseudoCommands.Count <> 1) Then
                Return False
            End If
 
            ' The device status is taken from the last real command in the list, so it reflects
            ' the most recent response.
-           Dim realCommand As CCommand = readCommands(readCommands.Count - 1)
+           Dim realCommand As CCommand = realCommands(realCommands.Count - 1)
            Dim cmdStatus As CCommandStatus = realCommand.Status
 
            Dim pseudoCommand As CCommand = pseudoCommands(0)
